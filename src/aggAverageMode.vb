@@ -1,0 +1,61 @@
+Option Strict On
+Option Explicit On
+''' <summary>
+''' Reduces the readings to the most frequent value. When several values tie for most frequent,
+''' their plain mean is returned.
+''' </summary>
+Public Class aggAverageMode
+	Inherits clsAggregation
+	
+	Public Overrides Function Name() As String
+		Name = "Average Mode"
+	End Function
+	
+	Public Overrides Function Description() As String
+		Description = "Selects the mode in a unique set, resolving ties taking the average."
+	End Function
+	
+	Public Overrides Function Key() As String
+		Key = "AVERAGEMODE"
+	End Function
+	
+	Public Overrides Function Base(ByVal bDirection As ctcDirection, Optional ByRef cCol As colWeightedList = Nothing, Optional ByRef bFlag As Boolean = False) As Double
+		cCol = New colWeightedList(False)
+		Base = 0
+	End Function
+	
+	Public Overrides Function SingleValue(ByVal bDirection As ctcDirection, Optional ByVal dBaseVal As Double = 0, Optional ByRef cCol As colWeightedList = Nothing, Optional ByRef bFlag As Boolean = False) As Double
+		SingleValue = dBaseVal
+	End Function
+	
+	Public Overrides Sub Combine(ByVal bDirection As ctcDirection, ByRef Value1 As Double, ByRef Value2 As Double, Optional ByRef Value3 As Double = 0, Optional ByRef cCol As colWeightedList = Nothing, Optional ByRef bFlag As Boolean = False)
+		bFlag = False
+		' A zero reading counts as missing and is never added, so it cannot become the mode.
+		If Value2 <> 0 Then
+			cCol.Add(Value2, 1)
+		End If
+	End Sub
+	
+	Public Overrides Sub Finish(ByVal bDirection As ctcDirection, ByRef Value1 As Double, ByRef Value2 As Double, Optional ByRef Value3 As Double = 0, Optional ByRef cCol As colWeightedList = Nothing, Optional ByRef bFlag As Boolean = False)
+		Dim vTmp() As Double
+		Dim dSingleVal As Double
+		vTmp = cCol.GetHighWeightedValues()
+		dSingleVal = 0
+		' Nothing was added, so every reading was zero. The result is then 0.
+		If vTmp Is Nothing Then
+			Value1 = 0
+		ElseIf UBound(vTmp) > 0 Then
+			Value1 = 0
+			For Each dSingleVal In vTmp
+				Value1 = Value1 + dSingleVal
+			Next dSingleVal
+			' This is the mean of all tied values: {2, 4, 9} gives 15 / 3 = 5.
+			Value1 = Value1 / (UBound(vTmp) + 1)
+		Else
+			Value1 = vTmp(0)
+		End If
+		cCol.Clear()
+		' With the list gone, Combine fails until Base creates a new one for the next group.
+		cCol = Nothing
+	End Sub
+End Class
