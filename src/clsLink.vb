@@ -177,7 +177,7 @@ L0:
     Dim Count As Integer
     Dim Flags As SocketFlags
     If m_Sock Is Nothing Then Return 0
-    If m_Sock.IsBound = False Then Return 0
+    If Not (m_Sock.IsBound Or m_Sock.Connected) Then Return 0
     PerformRead = 0
     Try
       Flags = SocketFlags.None
@@ -195,7 +195,7 @@ L0:
     PerformReadParse = 0
     REM this opertaion slices the size in the RECEIVE packets
     REM that are ready to be processed into the MessagesIn queue
-    Dim b As Byte
+    Dim b As Integer
     Dim i As Integer, iEnd As Integer
     Try
       If m_RBuff.Length > 0 Then
@@ -209,7 +209,7 @@ L0:
               MessagesIn.Enqueue(BufferIn(m_RBuff.ToString(iEnd + 1, i - iEnd - 1)))
             End If
             iEnd = i
-            iLastEnd = i + 2
+            iLastEnd = i + 1
             PerformReadParse += 1
           End If
           i += 1
@@ -230,7 +230,7 @@ L0:
     REM get bytes from m_Sock and returns the count
     On Error GoTo L0
     If m_Sock Is Nothing Then Return 0
-    If m_Sock.IsBound = False Then Return 0
+    If Not (m_Sock.IsBound Or m_Sock.Connected) Then Return 0
     If m_Sock.Available > 0 Then
       ReDim bytes(0 To m_Sock.Available - 1)
       count = m_Sock.Receive(bytes, flags)
@@ -248,7 +248,7 @@ L0:
     PerformWrite = 0
     iBytesTransmitted = 0
     If m_Sock Is Nothing Then Return PerformWrite
-    If m_Sock.IsBound = False Then Return PerformWrite
+    If Not (m_Sock.IsBound Or m_Sock.Connected) Then Return PerformWrite
     Try
       Dim bBuff() As Byte = StringToBytes(m_SBuff.ToString)
       Dim iBuffUb As Integer = UBound(bBuff)
@@ -293,7 +293,7 @@ L0:
     PerformWriteParse = 0
     Try
       While PerformWriteParseM(sX)
-        m_SBuff.Append(sX)
+        m_SBuff.Append(BufferOut(sX))
         m_SBuff.Append(Chr(LM_ENDER))
         PerformWriteParse += 1
       End While
@@ -347,7 +347,7 @@ L0:
       Case ctlState.Error : tsError()
       Case ctlState.Plunge : t.Abort()
       Case ctlState.Running : tsRun()
-      Case ctlState.ShuttingDown : tsShutDown()
+      Case ctlState.ShuttingDown, ctlState.ShuttingDownBegin : tsShutDown()
       Case ctlState.ShuttingDownQuery : tsShutDownQuery()
       Case ctlState.Starting : tsStart()
     End Select
@@ -356,6 +356,7 @@ L0:
     REM sets up the event-pacing timer for states after startup
     REM and sets the next running state
     If tmr Is Nothing Then tmr = New Timers.Timer(m_Interval)
+    tmr.Interval = m_Interval
     tmr.AutoReset = False
     tmr.Enabled = True
     tmr.Start()
@@ -369,8 +370,8 @@ L0:
     m_TC.Queue(dActions)
     REM get 5 actions average
     dActions = m_TC.AggregateFromQuery("{RUNNINGAVERAGE:beg:end:complete}")
-    If dActions > 1 Then If m_Interval < m_IntervalHigh Then m_Interval += m_IntervalQuanta
-    If dActions < 0.5 Then If m_Interval > m_IntervalLow Then m_Interval -= m_IntervalQuanta
+    If dActions > 1 Then If m_Interval > m_IntervalHigh Then m_Interval -= m_IntervalQuanta
+    If dActions < 0.5 Then If m_Interval < m_IntervalLow Then m_Interval += m_IntervalQuanta
   End Sub
   REM below are the state subs called by the ThreadExec() method
   REM based upon the state-logic value m_State
@@ -435,7 +436,7 @@ L0:
     REM
     m_State = ctlState.ShuttingDown
     REM gracefully close the socket
-    If m_Sock.IsBound Then
+    If m_Sock.IsBound Or m_Sock.Connected Then
       m_Sock.Close(m_WaitOnShutDown)
     End If
     If Not (tmr Is Nothing) Then
@@ -521,9 +522,9 @@ L0:
   End Function
   Public Shared Function BytesToString(ByVal Data() As Byte, ByVal max As Integer) As String
     REM takes a Byte Array and returns a string for processing
-    ReDim Preserve Data(max)
+    ReDim Preserve Data(max - 1)
     Dim sb As New System.Text.StringBuilder("")
-    For i As Short = 0 To max
+    For i As Short = 0 To max - 1
       sb.Append(Chr(Data(i)))
     Next
     Return sb.ToString
@@ -673,7 +674,7 @@ L0:
     REM set the startaction value to connect before the thread is started
     m_StartAction = ctlStartAction.Connect
     REM set the stage for the thread
-    ptIPEP = New IPEndPoint(LocalNonLoopbackIP(), port)
+    ptIPEP = New IPEndPoint(Array.Find(Dns.GetHostAddresses(hostname), Function(a) a.AddressFamily = AddressFamily.InterNetwork), port)
 
     REM start the process of loading and testing assertions...
     MyNew(parent, role, polarity)

@@ -113,6 +113,7 @@ Public Class clsLinker
     On Error Resume Next
     If index >= 0 And index < Links.Count Then
       Links.Item(index).m_Sock.Close()
+      Links.RemoveAt(index)
       cFreeLinks.Add(index)
     End If
   End Sub

@@ -223,7 +223,7 @@ Public Class clsTimeCalc
             Select Case iNo
                 Case 0
                     'Aggregation
-                    sAX = sTI
+                    If sTI.Length > 0 Then sAX = sTI
                 Case 1
                     'begin:
                     If sTI.ToUpper = "BEG" Then
@@ -532,13 +532,14 @@ ERRL:
     End Sub
 
     Private Sub aggregationPos(ByRef pos As Integer)
-        ' -2 (BEG) maps to 0 and -1 (END) to m_List.Count. Other negatives, and positions past the
-        ' list, fall back to 0.
+        ' -2 (BEG) maps to 0 and -1 (END) to m_List.Count, or one past it in Auto mode, where
+        ' position 0 is the single value. Other negatives, and positions past the list, fall back
+        ' to 0.
         If pos = -2 Then
             pos = 0
         ElseIf pos = -1 Then
             If m_List IsNot Nothing Then
-                pos = m_List.Count
+                pos = m_List.Count + IIf(m_Type = ctcType.Auto, 1, 0)
             Else
                 pos = 0
             End If
@@ -631,6 +632,8 @@ ERRL:
 #Region "Queues"
     Public Sub Clear()
         If m_List IsNot Nothing Then m_List.Clear()
+        m_Count = -1
+        m_WithSingle = False
     End Sub
 
     Public Function DeQueue() As Double
@@ -657,11 +660,11 @@ ERRL:
                 Return 0
             End If
         ElseIf m_Count = 0 Then
-            ' With only the single value held, the node is marked empty; m_WithSingle is left as
-            ' it is.
+            ' With only the single value held, the node is marked empty and loses that value.
             If (m_Type = ctcType.Auto) Or (m_Type = ctcType.Single) Then
                 dOv = Value(-1)
                 m_Count = -1
+                m_WithSingle = False
             ElseIf m_Type = ctcType.List Then
                 dOv = m_List(0).Value(-1)
                 m_List.Remove(m_List(0))
@@ -717,12 +720,14 @@ ERRL:
             dOv = m_SingleValue
             m_SingleValue = value
             m_WithSingle = True
+            m_Count = 0
         ElseIf m_Type = ctcType.List Then
-            ' A negative m_MaxCount means no limit. While there is room, a new child is appended
-            ' and 0 returned. Once full, the value is pushed through the children as for
+            ' A negative m_MaxCount means no limit. While there is room, a new Single child is
+            ' appended and 0 returned. Once full, the value is pushed through the children as for
             ' multi-level nodes.
-            If (m_Count <= m_MaxCount) Or (m_MaxCount < 0) Then
-                m_List.Add(New clsTimeCalc(value, ctcType.Auto))
+            If (m_Count + 1 < m_MaxCount) Or (m_MaxCount < 0) Then
+                m_List.Add(New clsTimeCalc(value, ctcType.Single))
+                m_Count += 1
                 dOv = 0
             Else
                 dOv = value
@@ -883,12 +888,12 @@ ERRL:
         End If
         iI += 1
         ' The comparison is case-sensitive. An empty or "nothing" value leaves the node without a
-        ' single value. CLng rounds to a whole number.
+        ' single value.
         If (sO(iI) = "") Or (sO(iI) = "nothing") Then
             Value = 0
             mOf.m_WithSingle = False
         Else
-            Value = CLng(sO(iI))
+            Value = CDbl(sO(iI))
             mOf.m_WithSingle = True
         End If
         mOf.m_SubDefault = Value
@@ -1021,15 +1026,14 @@ ERRL:
                     m_List.Add(mOG)
                     iI += 1
                 Loop While iI <= m_MaxCount
-                ' m_Count is set to m_MaxCount, not m_MaxCount - 1.
-                m_Count = m_MaxCount
+                m_Count = m_MaxCount - 1
             Else
                 Do
                     mOG = New clsTimeCalc(sSNC, m_Level + 1)
                     m_List.Add(mOG)
                     iI += 1
                 Loop While iI <= m_MaxCount
-                m_Count = m_MaxCount
+                m_Count = m_MaxCount - 1
             End If
         End If
 

@@ -189,12 +189,12 @@ Public Class colWeightedList
                     dCheckValue = s.value
                     iLastIndex = 0
                     ReDim GetHighValues(0)
-                    GetHighValues(0) = dCheckValue
+                    GetHighValues.SetValue(dCheckValue, 0)
                 ElseIf s.value = dCheckValue Then
                     dCheckValue = s.value
                     iLastIndex += 1
                     ReDim Preserve GetHighValues(iLastIndex)
-                    GetHighValues(iLastIndex) = dCheckValue
+                    GetHighValues.SetValue(dCheckValue, iLastIndex)
                 End If
             Next
             dCheckValue = Nothing
@@ -213,12 +213,12 @@ Public Class colWeightedList
                     dCheckValue = s.value
                     iLastIndex = 0
                     ReDim GetLowValues(0)
-                    GetLowValues(0) = dCheckValue
+                    GetLowValues.SetValue(dCheckValue, 0)
                 ElseIf s.value = dCheckValue Then
                     dCheckValue = s.value
                     iLastIndex += 1
                     ReDim Preserve GetLowValues(iLastIndex)
-                    GetLowValues(iLastIndex) = dCheckValue
+                    GetLowValues.SetValue(dCheckValue, iLastIndex)
                 End If
             Next
         End If
@@ -236,15 +236,15 @@ Public Class colWeightedList
             If c.Count \ 2 = d Then
                 If c(d).value = c(d + 1).value Then
                     ReDim GetMidValues(0)
-                    GetMidValues(0) = c(d).value
+                    GetMidValues.SetValue(c(d).value, 0)
                 Else
                     ReDim GetMidValues(1)
-                    GetMidValues(0) = c(d).value
-                    GetMidValues(1) = c(d + 1).value
+                    GetMidValues.SetValue(c(d).value, 0)
+                    GetMidValues.SetValue(c(d + 1).value, 1)
                 End If
             Else
                 ReDim GetMidValues(0)
-                GetMidValues(0) = c((d + 0.5) \ 1).value
+                GetMidValues.SetValue(c((d + 0.5) \ 1).value, 0)
             End If
         End If
     End Function
@@ -261,13 +261,13 @@ Public Class colWeightedList
                     s.weight = cItem.weight
                     iLastIndex = 0
                     ReDim GetHighWeightedValues(iLastIndex)
-                    GetHighWeightedValues(0) = s.value
+                    GetHighWeightedValues.SetValue(s.value, 0)
                 ElseIf cItem.weight = s.weight Then
                     s.value = cItem.value
                     s.weight = cItem.weight
                     iLastIndex += 1
                     ReDim Preserve GetHighWeightedValues(iLastIndex)
-                    GetHighWeightedValues(iLastIndex) = s.value
+                    GetHighWeightedValues.SetValue(s.value, iLastIndex)
                 End If
             Next
             s = Nothing
@@ -284,13 +284,13 @@ Public Class colWeightedList
                     s.weight = cItem.weight
                     iLastIndex = 0
                     ReDim GetLowWeightedValues(iLastIndex)
-                    GetLowWeightedValues(0) = s.value
+                    GetLowWeightedValues.SetValue(s.value, 0)
                 ElseIf cItem.weight = s.weight Then
                     s.value = cItem.value
                     s.weight = cItem.weight
                     iLastIndex += 1
                     ReDim Preserve GetLowWeightedValues(iLastIndex)
-                    GetLowWeightedValues(iLastIndex) = s.value
+                    GetLowWeightedValues.SetValue(s.value, iLastIndex)
                 End If
             Next
             s = Nothing
@@ -307,15 +307,15 @@ Public Class colWeightedList
             If c.Count \ 2 = d Then
                 If c(d).value = c(d + 1).value Then
                     ReDim GetMidclsWeightedValues(0)
-                    GetMidclsWeightedValues(0) = c(d).value
+                    GetMidclsWeightedValues.SetValue(c(d).value, 0)
                 Else
                     ReDim GetMidclsWeightedValues(1)
-                    GetMidclsWeightedValues(0) = c(d).value
-                    GetMidclsWeightedValues(1) = c(d + 1).value
+                    GetMidclsWeightedValues.SetValue(c(d).value, 0)
+                    GetMidclsWeightedValues.SetValue(c(d + 1).value, 1)
                 End If
             Else
                 ReDim GetMidclsWeightedValues(0)
-                GetMidclsWeightedValues(0) = c((d + 0.5) \ 1).value
+                GetMidclsWeightedValues.SetValue(c((d + 0.5) \ 1).value, 0)
             End If
         End If
     End Function

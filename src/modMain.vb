@@ -211,11 +211,16 @@ Module modMain
         Dim t As clsThread
         t = New trdController 'up, controller (obviously :-p)
         Threads.Add(t)
+        t = New trdHistoricSync(Threads, "HistoricSync")
+        Threads.Add(t)
 
         Console.WriteLine("Loading Plugins...")
         Dim pCollection As New colPlugins
 
         pCollection.populateAvailable("")
+
+        ms.msql = New MySqlConnection
+        ms.Connect(My.Settings.MySQLServer, My.Settings.MySQLPort, My.Settings.MySQLDatabase, My.Settings.MySQLUsername, My.Settings.MySQLPassword)
 
         ' wait for shutdown
         Console.ReadLine()
@@ -243,19 +248,19 @@ Module modMain
         Console.Write("MySQL Connection Established...Fetching Tables...")
 
         Dim iTableCount As Integer = ms.Tables.Count()
-        Dim iTableIndex As Integer = 1
+        Dim iTableIndex As Integer = 0
 
         Console.WriteLine("[" & iTableCount.ToString & "]")
 
         ' The guard is needed because Do...Loop While runs its body once before testing. With a
-        ' count of 0 it would otherwise read table 1, which does not exist.
+        ' count of 0 it would otherwise read table 0, which does not exist.
         If iTableCount > 0 Then
             Do
                 Console.WriteLine("Table """ & ms.Tables.Item(iTableIndex).Name & """ found.")
 
-                ' Table indices run from 1 up to and including the count.
+                ' Table indices run from 0 to the count less one.
                 iTableIndex += 1
-            Loop While iTableIndex <= iTableCount
+            Loop While iTableIndex < iTableCount
         End If
 
     End Sub
