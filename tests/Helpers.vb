@@ -44,6 +44,21 @@ Friend Module Helpers
         Return LocalNonLoopbackIP()
     End Function
 
+    ''' <summary>
+    ''' A client connected to the address and port, retried while the listener starts.
+    ''' </summary>
+    Function ConnectedClient(ByVal ip As IPAddress, ByVal iPort As Integer) As TcpClient
+        Dim client As New TcpClient
+        Assert.True(WaitUntil(Function()
+                                  Try
+                                      client.Connect(ip, iPort)
+                                  Catch ex As SocketException
+                                  End Try
+                                  Return client.Connected
+                              End Function))
+        Return client
+    End Function
+
     Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()

@@ -17,14 +17,7 @@ Public Class LinkTests
     ''' Connects a client to the listener and returns it with the link that accepted it.
     ''' </summary>
     Private Function Accepted(ByRef link As clsLink) As TcpClient
-        Dim client As New TcpClient
-        Assert.True(WaitUntil(Function()
-                                  Try
-                                      client.Connect(IPAddress.Loopback, m_Port)
-                                  Catch ex As SocketException
-                                  End Try
-                                  Return client.Connected
-                              End Function))
+        Dim client As TcpClient = ConnectedClient(IPAddress.Loopback, m_Port)
         Assert.True(WaitUntil(Function() m_Linker.GetLinkCount = 2))
         m_Linker.GetLink(1, link)
         Return client

@@ -25,14 +25,7 @@ Public Class ProgramTests
     <InlineData(3254, "HistoricSync")>
     Public Sub ThreadPrintsEachFramedMessage(ByVal iPort As Integer, ByVal sName As String)
         Using p As New RunningProgram(NoDatabase())
-            Dim client As New TcpClient
-            Assert.True(WaitUntil(Function()
-                                      Try
-                                          client.Connect(ProgramAddress(), iPort)
-                                      Catch ex As SocketException
-                                      End Try
-                                      Return client.Connected
-                                  End Function))
+            Dim client As TcpClient = ConnectedClient(ProgramAddress(), iPort)
             Send(client, Bytes("ping" & Chr(181) & "a" & Chr(180) & "Qb" & Chr(181)))
             Assert.True(p.WaitFor(sName & ">" & vbTab & "ping"), p.Output)
             Assert.True(p.WaitFor(sName & ">" & vbTab & "a" & ChrW(181) & "b"), p.Output)
