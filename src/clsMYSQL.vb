@@ -44,7 +44,8 @@ Public Class colMYSQL_Tables
 
     ''' <summary>
     ''' Returns the new entry's index, or -1 on any error. With bReal False the pair is never added
-    ''' to the list, so IndexOf gives -1.
+    ''' to the list, so IndexOf gives -1. The entry is cached only once the CREATE has run, and the
+    ''' name is quoted as in Remove.
     ''' </summary>
     Protected Function Add(ByVal sName As String, ByVal bReal As Boolean) As Integer
         On Error GoTo L0
@@ -52,9 +53,9 @@ Public Class colMYSQL_Tables
         If bReal Then
             Dim comm As MySqlCommand = Parent.msql.CreateCommand
             comm.CommandType = CommandType.Text
-            comm.CommandText = "CREATE TABLE IF NOT EXISTS " & sName
-            m_Tables.Add(cKVP)
+            comm.CommandText = "CREATE TABLE IF NOT EXISTS `" & Replace(sName, "`", "``") & "`"
             comm.ExecuteNonQuery()
+            m_Tables.Add(cKVP)
         End If
         Return m_Tables.IndexOf(cKVP)
 L0:
@@ -193,7 +194,7 @@ Public Class clsMYSQL
     Public WithEvents msql As MySqlConnection
 
     Protected m_Server As String = "localhost"
-    Protected m_Port As Integer = "3606"
+    Protected m_Port As Integer = 3306
     Protected m_Database As String = ""
     Protected m_Username As String = ""
     Protected m_Password As String = ""

@@ -15,21 +15,25 @@ Public Class MySqlTests
         End Using
     End Function
 
-    <Fact>
-    Public Sub ConnectFillsTheCacheAndTablesFollowTheServer()
+    Private Shared Sub Execute(ByVal sSql As String)
         Using conn As New MySqlConnection(ConnectionString)
             conn.Open()
             Dim comm As MySqlCommand = conn.CreateCommand
-            comm.CommandText = "CREATE TABLE IF NOT EXISTS alpha (id INT); DROP TABLE IF EXISTS gamma"
+            comm.CommandText = sSql
             comm.ExecuteNonQuery()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConnectFillsTheCacheAndTablesFollowTheServer()
+        Execute("CREATE TABLE IF NOT EXISTS alpha (id INT); DROP TABLE IF EXISTS gamma, `price-log`")
         Dim sEvents As New List(Of String)
         Dim ms As New clsMYSQL
         AddHandler ms.Connecting, Sub() sEvents.Add("Connecting")
         AddHandler ms.Connected, Sub() sEvents.Add("Connected")
         AddHandler ms.Disconnected, Sub() sEvents.Add("Disconnected")
         ms.msql = New MySqlConnection
-        Assert.True(ms.Connect("localhost", 3306, DbName, DbUser, DbPassword))
+        Assert.True(ms.Connect("localhost", , DbName, DbUser, DbPassword))
         Assert.Equal({"Connecting", "Connected"}, sEvents)
         Assert.Equal(cmsState.Connected, ms.State)
         Assert.Equal(cmsDataState.Ready, ms.Tables.State)
@@ -41,13 +45,17 @@ Public Class MySqlTests
         Assert.Equal("alpha", ms.Tables.Item("alpha").Name)
         Assert.Equal(-1, ms.Tables.GetIndex("missing"))
 
-        Assert.True(ms.Tables.Add("gamma (id INT)") >= 0)
-        Assert.True(ServerHasTable("gamma"))
+        ' The server makes no table without columns, and the cache stays as it was.
+        Assert.Equal(-1, ms.Tables.Add("gamma"))
+        Assert.Equal(-1, ms.Tables.GetIndex("gamma"))
+        Execute("CREATE TABLE `price-log` (id INT)")
+        Assert.Equal(iCount, ms.Tables.Add("price-log"))
+        Assert.Equal("price-log", ms.Tables.Item(iCount).Name)
         Assert.True(ms.Tables.ClearCache())
         Assert.Equal(iCount + 1, ms.Tables.Count)
-        Assert.Equal(0, ms.Tables.Remove(ms.Tables.GetIndex("gamma")))
-        Assert.False(ServerHasTable("gamma"))
-        Assert.Equal(-1, ms.Tables.GetIndex("gamma"))
+        Assert.Equal(0, ms.Tables.Remove(ms.Tables.GetIndex("price-log")))
+        Assert.False(ServerHasTable("price-log"))
+        Assert.Equal(-1, ms.Tables.GetIndex("price-log"))
 
         Assert.True(ms.Disconnect())
         Assert.Equal("Disconnected", sEvents.Last)
