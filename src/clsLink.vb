@@ -101,8 +101,8 @@ Public Class clsLink
     End Get
     Set(ByVal value As Integer)
       m_MaxPending = value
-      m_Sock.Disconnect(True)
-      m_Sock.Listen(value)
+      If m_Sock.Connected Then m_Sock.Disconnect(True)
+      If m_Sock.IsBound Then m_Sock.Listen(value)
     End Set
   End Property
   Public ReadOnly Property State As ctlState
@@ -147,6 +147,8 @@ Public Class clsLink
     On Error GoTo L0
     If m_Sock Is Nothing Then Return False
     If m_Sock.IsBound = False Then Return False
+    REM only a pending connection is taken, so the cycle goes on when there is none
+    If Not m_Sock.Poll(0, SelectMode.SelectRead) Then Return False
     s = m_Sock.Accept
     If s IsNot Nothing Then Return True
 L0:
@@ -467,6 +469,7 @@ L0:
       Select Case m_StartAction
         Case ctlStartAction.Accept
           Console.WriteLine(t.Name & " Accepting: " & ptSock.RemoteEndPoint.ToString)
+          m_Sock.Close()
           m_Sock = ptSock
           If m_Greeting.Length > 0 Then MessagesOut.Enqueue(m_Greeting)
         Case ctlStartAction.Connect
@@ -524,15 +527,15 @@ L0:
     REM takes a Byte Array and returns a string for processing
     ReDim Preserve Data(max - 1)
     Dim sb As New System.Text.StringBuilder("")
-    For i As Short = 0 To max - 1
+    For i As Integer = 0 To max - 1
       sb.Append(Chr(Data(i)))
     Next
     Return sb.ToString
   End Function
   Public Shared Function StringToBytes(ByVal data As String) As Byte()
     REM returns a byte array set to the ASCII bytes in the data stream
-    Dim iChar As Short
-    Dim ubData As Short = Len(data) - 1
+    Dim iChar As Integer
+    Dim ubData As Integer = Len(data) - 1
     Dim bData(ubData) As Byte
     For iChar = 0 To ubData
       bData(iChar) = Asc(Mid(data, iChar + 1, 1))

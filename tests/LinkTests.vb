@@ -57,6 +57,34 @@ Public Class LinkTests
     End Sub
 
     <Fact>
+    Public Sub MessagesLongerThan32767BytesCrossWhole()
+        Dim link As clsLink
+        Using client As TcpClient = Accepted(link)
+            ReadUntil(client, Chr(181))
+            Send(client, Bytes(New String("a"c, 40000) & Chr(181)))
+            Assert.Equal(40000, Received(link, 1)(0).Length)
+            link.MessagesOut.Enqueue(New String("b"c, 40000))
+            Assert.Equal(40001, ReadUntil(client, Chr(181)).Length)
+        End Using
+        m_Linker.linkClear()
+    End Sub
+
+    <Fact>
+    Public Sub ListenerTakesANewMaxPendingAndShutsDownBetweenClients()
+        Dim listener As clsLink
+        m_Linker.GetLink(0, listener)
+        Assert.True(WaitUntil(Function() listener.State = ctlState.Running))
+        listener.MaxPending = 5
+        Dim link As clsLink
+        Using client As TcpClient = Accepted(link)
+            Assert.Equal("hello" & Chr(181), ReadUntil(client, Chr(181)))
+        End Using
+        listener.Shutdown()
+        Assert.True(WaitUntil(Function() listener.State = ctlState.Offline), listener.State.ToString)
+        m_Linker.linkClear()
+    End Sub
+
+    <Fact>
     Public Sub OutgoingLinkDialsTheHostnameGiven()
         Dim outgoing As clsLink
         m_Linker.GetLink(m_Linker.linkAdd("localhost", m_Port), outgoing)
