@@ -800,9 +800,11 @@ ERRL:
                 cpnt = InStrRev(buffer(piv - 1), "[", , CompareMethod.Text)
                 If cpnt > 0 Then
                     If InStr(cpnt, buffer(piv - 1), "]", CompareMethod.Text) < cpnt Then
-                        buffer(piv - 1) = buffer(piv - 1) & buffer(piv)
+                        buffer(piv - 1) = buffer(piv - 1) & sSuf & buffer(piv)
                         If delims > piv Then Array.Copy(buffer, piv + 1, buffer, piv, delims - piv)
                         delims -= 1
+                        ' The joined piece is checked again, for another sSuf in the brackets.
+                        piv -= 1
                     End If
                 End If
                 piv += 1
@@ -838,9 +840,11 @@ ERRL:
                 cpnt = InStrRev(buffer(piv - 1), "[", , CompareMethod.Text)
                 If cpnt >= 0 Then
                     If InStr(cpnt + 1, buffer(piv - 1), "]", CompareMethod.Text) < cpnt Then
-                        buffer(piv - 1) = buffer(piv - 1) & buffer(piv)
+                        buffer(piv - 1) = buffer(piv - 1) & sSplitString & buffer(piv)
                         If delims > piv Then Array.Copy(buffer, piv + 1, buffer, piv, delims - piv)
                         delims -= 1
+                        ' The joined piece is checked again, for another sSplitString in the brackets.
+                        piv -= 1
                     End If
                 End If
                 piv += 1
@@ -880,9 +884,9 @@ ERRL:
                     mOf.m_Type = ctcType.Single
             End Select
         Next
-        ' The max count field is read only when the text splits into more than eight fields;
-        ' otherwise the third field is the value.
-        If UBound(sO) > 7 Then
+        ' The max count field is read in the five-field form and when the text splits into more
+        ' than eight fields (four more aggregation fields); otherwise the third field is the value.
+        If UBound(sO) = 4 Or UBound(sO) > 7 Then
             iI += 1
             mOf.m_MaxCount = CInt(sO(iI))
         End If

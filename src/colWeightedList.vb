@@ -110,11 +110,12 @@ Public Class colWeightedList
         s = c(index1)
         c.Remove(index1)
         ' Remove drops the key, so it is re-added here, or left off in single storage mode. The
-        ' larger index is removed first, so index2 still points at the same slot.
+        ' larger index is removed first, so index2 still points at the same slot. The second entry
+        ' goes in after index1 - 1, which also holds when index1 was the last slot.
         c.Add(s, IIf(m_SingleStorage, Nothing, s.value.ToString), index2)
         s = c(index2 + 1)
         c.Remove(index2 + 1)
-        c.Add(s, IIf(m_SingleStorage, Nothing, s.value.ToString), index1)
+        c.Add(s, IIf(m_SingleStorage, Nothing, s.value.ToString), , index1 - 1)
         s = Nothing
     End Sub
     Public Sub SortValueHighToLow()
@@ -182,10 +183,9 @@ Public Class colWeightedList
             Dim s As clsWeightedValue
             Dim dCheckValue As Double = 0
             For Each s In c
-                ' Zero also means nothing has been found yet, so while the best so far is 0 the
-                ' next item replaces it. With keyed storage, values are unique and the array has
-                ' one element.
-                If s.value > dCheckValue Or dCheckValue = 0 Then
+                ' An iLastIndex of -1 means nothing has been found yet, so the first item is taken.
+                ' With keyed storage, values are unique and the array has one element.
+                If s.value > dCheckValue Or iLastIndex = -1 Then
                     dCheckValue = s.value
                     iLastIndex = 0
                     ReDim GetHighValues(0)
@@ -207,9 +207,8 @@ Public Class colWeightedList
             Dim s As clsWeightedValue
             Dim dCheckValue As Double = 0
             For Each s In c
-                ' As in GetHighValues, zero marks nothing found yet, so a stored 0 is replaced by
-                ' the next item.
-                If s.value < dCheckValue Or dCheckValue = 0 Then
+                ' As in GetHighValues, an iLastIndex of -1 marks nothing found yet.
+                If s.value < dCheckValue Or iLastIndex = -1 Then
                     dCheckValue = s.value
                     iLastIndex = 0
                     ReDim GetLowValues(0)
@@ -252,11 +251,11 @@ Public Class colWeightedList
         GetHighWeightedValues = Nothing
         Dim iLastIndex As Integer = -1
         If c.Count > 0 Then
-            ' s is a scratch copy, so stored entries are never changed. A weight of 0 counts as
-            ' not yet set.
+            ' s is a scratch copy, so stored entries are never changed. An iLastIndex of -1 means
+            ' s is not yet set.
             Dim s As clsWeightedValue = New clsWeightedValue(0, 0)
             For Each cItem As clsWeightedValue In c
-                If cItem.weight > s.weight Or s.weight = 0 Then
+                If cItem.weight > s.weight Or iLastIndex = -1 Then
                     s.value = cItem.value
                     s.weight = cItem.weight
                     iLastIndex = 0
@@ -279,7 +278,7 @@ Public Class colWeightedList
         If c.Count > 0 Then
             Dim s As clsWeightedValue = New clsWeightedValue(0, 0)
             For Each cItem As clsWeightedValue In c
-                If cItem.weight < s.weight Or s.weight = 0 Then
+                If cItem.weight < s.weight Or iLastIndex = -1 Then
                     s.value = cItem.value
                     s.weight = cItem.weight
                     iLastIndex = 0

@@ -405,7 +405,6 @@ Public Class aggMean
         Else
             If Value2 = 0 Then
                 Value1 = Value1
-                Value3 = Value3 + 1
             Else
                 Value1 = Value1 + Value2
                 Value3 = Value3 + 1

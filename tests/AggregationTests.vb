@@ -81,6 +81,29 @@ Public Class AggregationTests
     End Sub
 
     <Fact>
+    Public Sub ZeroIsAValueLikeAnyOther()
+        Dim c As New colWeightedList
+        c.Add(0)
+        c.Add(-3)
+        Assert.Equal({0.0}, c.GetHighValues)
+        c.Remove(-3)
+        c.Add(5)
+        Assert.Equal({0.0}, c.GetLowValues)
+    End Sub
+
+    <Fact>
+    Public Sub MeanLeavesOutZeroReadings()
+        Dim agg As New aggMean
+        Dim dResult As Double = agg.Base(ctcDirection.Forward)
+        Dim dCount As Double = 0
+        For Each d As Double In {2, 0, 4}
+            agg.Combine(ctcDirection.Forward, dResult, d, dCount)
+        Next
+        agg.Finish(ctcDirection.Forward, dResult, 0, dCount)
+        Assert.Equal(3, dResult)
+    End Sub
+
+    <Fact>
     Public Sub TiedWeightsGiveEveryTiedValue()
         Dim c As New colWeightedList
         For Each d As Double In {3, 8, 3, 8, 1, 5}

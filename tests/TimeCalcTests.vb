@@ -81,10 +81,20 @@ Public Class TimeCalcTests
         Assert.Equal(15, Queued(New clsTimeCalc(LinkTree, 0), 1, 2, 3, 4, 5).AggregateFromQuery("{SUM:BEG:END:1}"))
     End Sub
 
+    <Theory>
+    <InlineData("diminsions={[x]:list:1:nothing:sum:sum:sum:sum:sum}{[y]:single:2.5:sum:sum:sum:sum:sum}", 2.5)>
+    <InlineData("diminsions={[x]:list:3:nothing:sum}{[y]:single:2.5:sum}", 7.5)>
+    Public Sub CreationStringReadsMaxCountAndFractionalValue(ByVal sCreation As String, ByVal dSum As Double)
+        Dim tc As New clsTimeCalc(sCreation)
+        Assert.Equal(dSum, tc.AggregateFromQuery("{SUM:BEG:END:complete}"))
+    End Sub
+
     <Fact>
-    Public Sub CreationStringValueKeepsItsFraction()
-        Dim tc As New clsTimeCalc("diminsions={[x]:list:1:nothing:sum:sum:sum:sum:sum}{[y]:single:2.5:sum:sum:sum:sum:sum}")
-        Assert.Equal(2.5, tc.AggregateFromQuery("{SUM:BEG:END:complete}"))
+    Public Sub DelimitersInsideBracketsStayInTheKey()
+        Dim tc As New clsTimeCalc("diminsions={[a:b:c}d e]:list:2:nothing:sum:sum:sum:sum:sum}{[y]:single:2.5:sum:sum:sum:sum:sum}")
+        Assert.Equal("a:b:c}d e", tc.Key)
+        Assert.Equal(2, tc.Count)
+        Assert.Equal(5, tc.AggregateFromQuery("{SUM:BEG:END:complete}"))
     End Sub
 
     <Fact>
