@@ -295,8 +295,8 @@ Public Class colWeightedList
             s = Nothing
         End If
     End Function
-    Public Function GetMidclsWeightedValues() As Double()
-        GetMidclsWeightedValues = Nothing
+    Public Function GetMidWeightedValues() As Double()
+        GetMidWeightedValues = Nothing
         Dim d As Double = 0
         If c.Count > 0 Then
             ' Sorts by weight, then returns the values, not the weights, of the middle entry or
@@ -305,16 +305,16 @@ Public Class colWeightedList
             d = c.Count / 2
             If c.Count \ 2 = d Then
                 If c(d).value = c(d + 1).value Then
-                    ReDim GetMidclsWeightedValues(0)
-                    GetMidclsWeightedValues.SetValue(c(d).value, 0)
+                    ReDim GetMidWeightedValues(0)
+                    GetMidWeightedValues.SetValue(c(d).value, 0)
                 Else
-                    ReDim GetMidclsWeightedValues(1)
-                    GetMidclsWeightedValues.SetValue(c(d).value, 0)
-                    GetMidclsWeightedValues.SetValue(c(d + 1).value, 1)
+                    ReDim GetMidWeightedValues(1)
+                    GetMidWeightedValues.SetValue(c(d).value, 0)
+                    GetMidWeightedValues.SetValue(c(d + 1).value, 1)
                 End If
             Else
-                ReDim GetMidclsWeightedValues(0)
-                GetMidclsWeightedValues.SetValue(c((d + 0.5) \ 1).value, 0)
+                ReDim GetMidWeightedValues(0)
+                GetMidWeightedValues.SetValue(c((d + 0.5) \ 1).value, 0)
             End If
         End If
     End Function
