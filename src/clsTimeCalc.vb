@@ -173,14 +173,14 @@ Public Class clsTimeCalc
                 ' Index -1 never matches a child, so Value(-1) reads a node's own single value.
                 ' Auto allows both paths; other types need bit 1 for children and bit 2 for the
                 ' single value.
-                If (m_List.Count >= (index + 1)) And (index >= 0) And ((m_Type = ctcType.Auto) Or (m_Type And 1)) Then
+                If (m_List.Count >= (index + 1)) And (index >= 0) And ((m_Type = ctcType.Auto) Or (m_Type And ctcType.List)) Then
                     Return m_List(index).Value(-1)
-                ElseIf ((m_Type = ctcType.Auto) Or (m_Type And 2)) And (m_WithSingle) Then
+                ElseIf ((m_Type = ctcType.Auto) Or (m_Type And ctcType.Single)) And (m_WithSingle) Then
                     Return m_SingleValue
                 Else
                     Return 0
                 End If
-            ElseIf ((m_Type = ctcType.Auto) Or (m_Type And 2)) And (m_WithSingle) Then
+            ElseIf ((m_Type = ctcType.Auto) Or (m_Type And ctcType.Single)) And (m_WithSingle) Then
                 Return m_SingleValue
             Else
                 Return 0
@@ -189,13 +189,13 @@ Public Class clsTimeCalc
         Set(ByVal newValue As Double)
             If m_List IsNot Nothing Then
                 ' An index outside the list writes the single value instead, when bit 2 allows it.
-                If (m_List.Count >= (index + 1)) And (index >= 0) And ((m_Type = ctcType.Auto) Or (m_Type And 1)) Then
+                If (m_List.Count >= (index + 1)) And (index >= 0) And ((m_Type = ctcType.Auto) Or (m_Type And ctcType.List)) Then
                     m_List.Item(index).Value(-1) = newValue
-                ElseIf (m_Type = ctcType.Auto) Or (m_Type And 2) Then
+                ElseIf (m_Type = ctcType.Auto) Or (m_Type And ctcType.Single) Then
                     m_SingleValue = newValue
                     m_WithSingle = True
                 End If
-            ElseIf (m_Type = ctcType.Auto) Or (m_Type And 2) Then
+            ElseIf (m_Type = ctcType.Auto) Or (m_Type And ctcType.Single) Then
                 m_SingleValue = newValue
                 m_WithSingle = True
             End If
@@ -549,7 +549,7 @@ ERRL:
     End Sub
 
     Private Function aggregationItr(ByRef aAgg As clsAggregation, ByVal sQuery As String, ByVal iStart As Integer, ByVal iEnd As Integer, ByVal iDepth As Integer) As Double
-        Dim iI As Integer, iIE As Integer, eDirection As ctcDirection, bStuffExists As Boolean, Veritas As colWeightedList
+        Dim iI As Integer, iIE As Integer, eDirection As ctcDirection, bStuffExists As Boolean, cCol As colWeightedList
         Dim dResult As Double = 0, dTC As Double = 0, bDistinct As Boolean = False, dDistinctTotal As Double = 0, bFlag As Boolean = False
         aggregationPos(iStart)
         aggregationPos(iEnd)
@@ -571,7 +571,7 @@ ERRL:
                     ' below it.
                     iI = iStart
                     If eDirection = ctcDirection.Backward Then iI -= 1
-                    dResult = aAgg.Base(eDirection, Veritas, bFlag)
+                    dResult = aAgg.Base(eDirection, cCol, bFlag)
                     ' The body runs at least once. Forward walks stop before iEnd; backward walks
                     ' include iEnd. For example, start 0 and end 3 going forward reads the single
                     ' value, m_List(0) and m_List(1).
@@ -582,12 +582,12 @@ ERRL:
                             ' remaining depth.
                             dTC = m_List(iI - 1).AggregateFromQuery(sQuery)
                         Else
-                            dTC = aAgg.SingleValue(eDirection, IIf(m_WithSingle, m_SingleValue, Nothing), Veritas, bFlag)
+                            dTC = aAgg.SingleValue(eDirection, IIf(m_WithSingle, m_SingleValue, Nothing), cCol, bFlag)
                         End If
                         ' Zero results count as absent and never reach Combine, so they do not
                         ' count toward a mean.
                         If dTC <> 0 Then
-                            aAgg.Combine(eDirection, dResult, dTC, dDistinctTotal, Veritas, bFlag)
+                            aAgg.Combine(eDirection, dResult, dTC, dDistinctTotal, cCol, bFlag)
                         End If
                         If eDirection = ctcDirection.Backward Then
                             iI -= 1
@@ -595,20 +595,20 @@ ERRL:
                             iI += 1
                         End If
                     Loop Until IIf(eDirection = ctcDirection.Backward, iI < iEnd, iI >= iEnd)
-                    aAgg.Finish(eDirection, dResult, dTC, dDistinctTotal, Veritas, bFlag)
+                    aAgg.Finish(eDirection, dResult, dTC, dDistinctTotal, cCol, bFlag)
                 ElseIf m_WithSingle Then
-                    dResult = aAgg.SingleValue(eDirection, IIf(m_WithSingle, m_SingleValue, Nothing), Veritas, bFlag)
+                    dResult = aAgg.SingleValue(eDirection, IIf(m_WithSingle, m_SingleValue, Nothing), cCol, bFlag)
                 End If
             ElseIf m_Type = ctcType.List Then
                 If m_List.Count > 0 Then
                     iI = iStart
                     If eDirection = ctcDirection.Backward Then iI -= 1
-                    dResult = aAgg.Base(eDirection, Veritas, bFlag)
+                    dResult = aAgg.Base(eDirection, cCol, bFlag)
                     Do
                         If dResult <> 0 Then bDistinct = True
                         dTC = m_List(iI).AggregateFromQuery(sQuery)
                         If dTC <> 0 Then
-                            aAgg.Combine(eDirection, dResult, dTC, dDistinctTotal, Veritas, bFlag)
+                            aAgg.Combine(eDirection, dResult, dTC, dDistinctTotal, cCol, bFlag)
                         End If
                         If eDirection = ctcDirection.Backward Then
                             iI -= 1
@@ -616,11 +616,11 @@ ERRL:
                             iI += 1
                         End If
                     Loop Until IIf(eDirection = ctcDirection.Backward, iI < iEnd, iI >= iEnd)
-                    aAgg.Finish(eDirection, dResult, dTC, dDistinctTotal, Veritas, bFlag)
+                    aAgg.Finish(eDirection, dResult, dTC, dDistinctTotal, cCol, bFlag)
                 End If
             ElseIf m_Type = ctcType.Single Then
                 If m_WithSingle Then
-                    dResult = aAgg.SingleValue(eDirection, IIf(m_WithSingle, m_SingleValue, Nothing), Veritas, bFlag)
+                    dResult = aAgg.SingleValue(eDirection, IIf(m_WithSingle, m_SingleValue, Nothing), cCol, bFlag)
                 End If
             End If
         End If
@@ -751,8 +751,8 @@ ERRL:
         End If
     End Function
 
-    Private Function AggregationToString(ByVal sAS As clsAggregation) As String
-        Return sAS.Key
+    Private Function AggregationToString(ByVal aAgg As clsAggregation) As String
+        Return aAgg.Key
     End Function
 #End Region
 
@@ -924,7 +924,7 @@ ERRL:
             sR = "$" & m_Key & "{" & IIf(m_SingleValue = 0, "[T]", "[F]") & IIf(m_WithSingle, m_SingleValue, "Nothing") & "}"
         Else
             If (m_List.Count > 0) Then
-                sR &= "@" & m_Key & "[" & CStr(m_LevelsBelow) & "](" & m_List.Count & ")" & IIf(m_LevelsBelow > 1, vbCrLf, "") & IIf(m_LevelsBelow < 2, vbTab & vbTab & vbTab & "|" & vbTab, "")
+                sR &= "@" & m_Key & "[" & m_LevelsBelow & "](" & m_List.Count & ")" & IIf(m_LevelsBelow > 1, vbCrLf, "") & IIf(m_LevelsBelow < 2, vbTab & vbTab & vbTab & "|" & vbTab, "")
                 For iI = m_List.Count - 1 To 0 Step -1
                     sR &= IIf(m_LevelsBelow > 1, sT, "") & vbTab & m_List(iI).DisplayStructure(levelsAbove + 1)
                 Next
