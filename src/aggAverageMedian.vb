@@ -43,9 +43,9 @@ Public Class aggAverageMedian
 			Value1 = 0
 		ElseIf UBound(vTmp) > 0 Then
 			' Only the first two returned values are used: middle values 4 and 7 give 5.5.
-			Value1 = CDbl((CDbl(vTmp(0)) + CDbl(vTmp(1))) / 2)
+			Value1 = (vTmp(0) + vTmp(1)) / 2
 		Else
-			Value1 = CDbl(vTmp(0))
+			Value1 = vTmp(0)
 		End If
 		cCol.Clear()
 		' With the list gone, Combine fails until Base creates a new one for the next group.

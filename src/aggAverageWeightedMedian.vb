@@ -47,15 +47,15 @@ Public Class aggAverageWeightedMedian
 			vWeight = New Double() {cCol.GetWeight(vTmp(0)), cCol.GetWeight(vTmp(1))}
 			' With weights 3 and 1, the first middle value is chosen.
 			If vWeight(0) > vWeight(1) Then
-				Value1 = CDbl(vTmp(0))
+				Value1 = vTmp(0)
 			ElseIf vWeight(1) > vWeight(0) Then
-				Value1 = CDbl(vTmp(1))
+				Value1 = vTmp(1)
 			Else
 				' Equal weights fall back to the mean: middle values 4 and 6 give 5.
-				Value1 = CDbl((CDbl(vTmp(0)) + CDbl(vTmp(1))) / 2)
+				Value1 = (vTmp(0) + vTmp(1)) / 2
 			End If
 		Else
-			Value1 = CDbl(vTmp(0))
+			Value1 = vTmp(0)
 		End If
 		cCol.Clear()
 		' With the list gone, Combine fails until Base creates a new one for the next group.

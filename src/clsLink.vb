@@ -568,7 +568,7 @@ L0:
     m_TC = New clsTimeCalc("diminsions={[array]:revolving:5:nothing:sum:sum:sum:sum:sum}{[value]:revolving:nothing:sum:sum:sum:sum:sum} autoqueue", 0)
     t = New Threading.Thread(New ThreadStart(AddressOf ThreadExec))
     t.IsBackground = True
-    t.Name = "LINK THREAD <UniqueID=" & Me.m_UniqueID.ToString & ">"
+    t.Name = "LINK THREAD <UniqueID=" & Me.m_UniqueID & ">"
     REM starts execution of the above defined thread
     t.Start()
   End Sub
